@@ -32,6 +32,21 @@ Public Class CloudFile : Implements IDisposable
     <DebuggerBrowsable(DebuggerBrowsableState.Never)> Private _CurCol As Drawing.Color
     <DebuggerBrowsable(DebuggerBrowsableState.Never)> Private _Disposed As Boolean
 
+    ''' <summary>
+    ''' Every class is kept until the caller narrows ClassLimits. The tracked minimum starts at
+    ''' Double.MaxValue and the maximum at Double.MinValue, so the first point sets Extents.
+    ''' </summary>
+    Public Sub New()
+        _DatLst = New List(Of CloudSupport.CloudPoint)
+        _ClsLim = New List(Of Byte)
+        For ClsInd As Integer = 0 To 255
+            _ClsLim.Add(ClsInd)
+        Next
+        ReDim _ClsArr(255)
+        _MinEas = Double.MaxValue : _MinNor = Double.MaxValue : _MinElv = Double.MaxValue
+        _MaxEas = Double.MinValue : _MaxNor = Double.MinValue : _MaxElv = Double.MinValue
+    End Sub
+
 #Region "  Points Set Functions  "
 
     Public Sub Add(ByVal AddRec As CloudSupport.CloudPoint)

@@ -57,6 +57,11 @@ Public Class ShapeFile
 #End Region
 
 #Region "Plumbing"
+    Public Sub New()
+        _FldLst = New List(Of GenDataTable.DataField) : _ErrLst = New List(Of String)
+        _PosLst = New List(Of Integer) : _ConLst = New List(Of Integer) : _MeaLst = New List(Of List(Of Double))
+    End Sub
+
     ''' <summary>
     ''' One entry per record written or positioned, so this is the record count.
     ''' </summary>
@@ -505,14 +510,14 @@ Public Class ShapeFile
             GenBinary.WriteDouble(_ShpWrt, PntLoc.X, 1) : GenBinary.WriteDouble(_ShpWrt, PntLoc.Y, 1)
             _ConLst.Add(10)
         ElseIf _ShpTyp = 11 Then
-            GenBinary.WriteInt32(_ShpWrt, 14, -1) : GenBinary.WriteInt32(_ShpWrt, _ShpTyp, 1)
+            GenBinary.WriteInt32(_ShpWrt, 18, -1) : GenBinary.WriteInt32(_ShpWrt, _ShpTyp, 1)
             GenBinary.WriteDouble(_ShpWrt, PntLoc.X, 1) : GenBinary.WriteDouble(_ShpWrt, PntLoc.Y, 1)
             GenBinary.WriteDouble(_ShpWrt, PntLoc.Z, 1) : GenBinary.WriteDouble(_ShpWrt, _MeaVal, 1)
-            _ConLst.Add(14)
+            _ConLst.Add(18)
         ElseIf _ShpTyp = 21 Then
-            GenBinary.WriteInt32(_ShpWrt, 12, -1) : GenBinary.WriteInt32(_ShpWrt, _ShpTyp, 1)
+            GenBinary.WriteInt32(_ShpWrt, 14, -1) : GenBinary.WriteInt32(_ShpWrt, _ShpTyp, 1)
             GenBinary.WriteDouble(_ShpWrt, PntLoc.X, 1) : GenBinary.WriteDouble(_ShpWrt, PntLoc.Y, 1)
-            GenBinary.WriteDouble(_ShpWrt, _MeaVal, 1) : _ConLst.Add(12)
+            GenBinary.WriteDouble(_ShpWrt, _MeaVal, 1) : _ConLst.Add(14)
         End If
 
         'Increment Extents and Reset Variables
