@@ -52,6 +52,7 @@ Public Class CloudFile : Implements IDisposable
     Public Sub Add(ByVal AddRec As CloudSupport.CloudPoint)
         ' The point is stored even when it lies outside Limits; only the extents skip it.
         UpdateExtents(AddRec)
+        UpdateFlags(AddRec)
         _DatLst.Add(AddRec)
     End Sub
 
@@ -59,6 +60,7 @@ Public Class CloudFile : Implements IDisposable
         _DatLst.AddRange(AddLst.ToArray)
         For Each OurRec As CloudSupport.CloudPoint In AddLst
             UpdateExtents(OurRec)
+            UpdateFlags(OurRec)
         Next
     End Sub
 
@@ -74,6 +76,7 @@ Public Class CloudFile : Implements IDisposable
             NewRec.G = _CurCol.G
             NewRec.B = _CurCol.B
             UpdateExtents(NewRec)
+            UpdateFlags(NewRec)
             _DatLst.Add(NewRec)
         Next
     End Sub
@@ -92,6 +95,7 @@ Public Class CloudFile : Implements IDisposable
         NewRec.R = _CurCol.R
         NewRec.G = _CurCol.G
         NewRec.B = _CurCol.B
+        UpdateFlags(NewRec)
         _DatLst.Add(NewRec)
     End Sub
 
@@ -105,6 +109,7 @@ Public Class CloudFile : Implements IDisposable
         NewRec.R = _CurCol.R
         NewRec.G = _CurCol.G
         NewRec.B = _CurCol.B
+        UpdateFlags(NewRec)
         _DatLst.Add(NewRec)
     End Sub
 
@@ -333,6 +338,17 @@ Public Class CloudFile : Implements IDisposable
     End Sub
 
     ''' <summary>
+    ''' Marks what a stored record holds: color, a class other than 0, intensity, and its class
+    ''' slot in _ClsArr.
+    ''' </summary>
+    Private Sub UpdateFlags(ByVal AddRec As CloudSupport.CloudPoint)
+        If ColorValid(AddRec) Then _HasCol = True
+        If AddRec.C <> 0 Then _HasCls = True
+        If AddRec.I <> 0 Then _HasInt = True
+        _ClsArr(AddRec.C) = 1
+    End Sub
+
+    ''' <summary>
     ''' Applies to every record, including turned-off ones.
     ''' </summary>
     Public Sub SetClassValue(ByVal ClaVal As Short)
@@ -353,6 +369,7 @@ Public Class CloudFile : Implements IDisposable
     ''' PCG; the other formats read every point regardless.
     ''' </summary>
     Public Sub Import(ByVal FilNam As String, Optional ByVal HdrOnl As Boolean = False)
+        Dim OldCnt As Integer = _DatLst.Count
         Select Case IO.Path.GetExtension(FilNam).ToUpper
             Case ".CL3"
                 Dim MulFac As Double = 1.0
@@ -871,6 +888,9 @@ Public Class CloudFile : Implements IDisposable
                 End Using
                 _ValFil = True
         End Select
+        For PntInd As Integer = OldCnt To _DatLst.Count - 1
+            UpdateFlags(_DatLst(PntInd))
+        Next
     End Sub
 
     Public Function Export(ByVal FilNam As String) As Boolean
