@@ -587,7 +587,7 @@ Public Class CloudFile : Implements IDisposable
                                         OurPnt.I = NewFil.ReadUInt16
                                         NewFil.ReadBytes(2)
                                         OurPnt.C = CloudSupport.ClassValue(NewFil.ReadByte)
-                                        NewFil.ReadBytes(DatLen - 24)
+                                        NewFil.ReadBytes(DatLen - 23)
                                         ' 16-bit color is cut to 8 bits by integer division by
                                         ' 256: 65535 becomes 255, 255 becomes 0.
                                         OurPnt.R = NewFil.ReadUInt16 \ 256
@@ -1038,6 +1038,7 @@ Public Class CloudFile : Implements IDisposable
                     GenBinary.WriteUInt64(NewFil, EndPos, 1)
                     NewFil.Close()
                 End Using
+                OutOK = True
             Case ".LAZ"
                 ' Writing stops at the first point that fails; the writer is still closed and the
                 ' return value reflects that failure.
@@ -1059,9 +1060,11 @@ Public Class CloudFile : Implements IDisposable
                             XyzAry(0) = AryRec.X : XyzAry(1) = AryRec.Y : XyzAry(2) = AryRec.Z
                             LasFil.set_coordinates(XyzAry)
                             LasFil.point.classification = AryRec.C
-                            LasFil.point.rgb(0) = AryRec.R
-                            LasFil.point.rgb(1) = AryRec.G
-                            LasFil.point.rgb(2) = AryRec.B
+                            ' LAZ color is 16-bit: the 8-bit values are scaled up, as Import scales
+                            ' them down.
+                            LasFil.point.rgb(0) = AryRec.R * 256
+                            LasFil.point.rgb(1) = AryRec.G * 256
+                            LasFil.point.rgb(2) = AryRec.B * 256
                             LasFil.point.rgb(3) = 255
                             LasRtn = LasFil.write_point()
                             If LasRtn <> 0 Then Exit For
@@ -1094,6 +1097,7 @@ Public Class CloudFile : Implements IDisposable
                     Next
                     PntStr.Close()
                 End Using
+                OutOK = True
             Case ".PCD"
                 Using PcdFil As New StreamWriter(FilNam, False, System.Text.Encoding.ASCII)
                     PcdFil.WriteLine("# .PCD v.7 - Point Cloud Data file format")
@@ -1105,6 +1109,7 @@ Public Class CloudFile : Implements IDisposable
                     PcdFil.WriteLine("WIDTH " & _MaxEas - _MinEas)
                     PcdFil.WriteLine("HEIGHT " & _MaxNor - _MinNor)
                     PcdFil.WriteLine("VIEWPOINT 0 0 0 1 0 0 0")
+                    PcdFil.WriteLine("POINTS " & _DatLst.Count)
                     PcdFil.WriteLine("DATA ascii")
                     If Not _HasCol Then
                         For PntInd As UInteger = 0 To _DatLst.Count - 1
@@ -1148,7 +1153,7 @@ Public Class CloudFile : Implements IDisposable
                 Using XyzFil As New StreamWriter(FilNam, False, System.Text.Encoding.ASCII)
                     For PntInd As UInteger = 0 To _DatLst.Count - 1
                         Dim AryRec As CloudSupport.CloudPoint = _DatLst(PntInd)
-                        XyzFil.WriteLine("{0} {1} {2} {3}", AryRec.X, AryRec.Y, AryRec.Z, AryRec.C)
+                        XyzFil.WriteLine("{0},{1},{2},{3}", AryRec.X, AryRec.Y, AryRec.Z, AryRec.C)
                     Next
                     XyzFil.Close()
                 End Using
@@ -1157,7 +1162,7 @@ Public Class CloudFile : Implements IDisposable
                 Using XyzFil As New StreamWriter(FilNam, False, System.Text.Encoding.ASCII)
                     For PntInd As UInteger = 0 To _DatLst.Count - 1
                         Dim AryRec As CloudSupport.CloudPoint = _DatLst(PntInd)
-                        XyzFil.WriteLine("{0} {1} {2} {3}", AryRec.X, AryRec.Y, AryRec.Z, AryRec.I)
+                        XyzFil.WriteLine("{0},{1},{2},{3}", AryRec.X, AryRec.Y, AryRec.Z, AryRec.I)
                     Next
                     XyzFil.Close()
                 End Using
