@@ -251,6 +251,44 @@ Public Class ShapeFile
     End Sub
 
     ''' <summary>
+    ''' Opens a set for reading: the .shp header, each record's position from the .shx index (just
+    ''' past the record's shape type, where ReadPoint and ReadPoints start) and the .dbf fields.
+    ''' </summary>
+    Public Sub Open(ByVal ShpFil As String)
+        Dim BoxVal(5) As Double, FldBin() As Byte
+
+        'Open Shape File
+        _ShpStr = New FileStream(ShpFil, FileMode.Open, FileAccess.Read) : _ShpRed = New BinaryReader(_ShpStr)
+        _ShpStr.Seek(24, SeekOrigin.Begin) : _FilLen = GenConvert.EndianInteger(_ShpRed.ReadInt32()) * 2
+        _ShpRed.ReadInt32() : _ShpTyp = _ShpRed.ReadInt32()
+        For Ind As Integer = 0 To 5
+            BoxVal(Ind) = _ShpRed.ReadDouble()
+        Next Ind
+        _ExtBox = New Extents3d(New Point3d(BoxVal(0), BoxVal(1), BoxVal(4)), New Point3d(BoxVal(2), BoxVal(3), BoxVal(5)))
+
+        'Read Shape Index File
+        Using ShxRed As New BinaryReader(File.OpenRead(Path.ChangeExtension(ShpFil, ".shx")))
+            ShxRed.BaseStream.Seek(100, SeekOrigin.Begin)
+            Do While ShxRed.BaseStream.Position + 8 <= ShxRed.BaseStream.Length
+                _PosLst.Add(GenConvert.EndianInteger(ShxRed.ReadInt32()) * 2 + 12)
+                _ConLst.Add(GenConvert.EndianInteger(ShxRed.ReadInt32()))
+            Loop
+        End Using
+
+        'Open Data File
+        _DbfStr = New FileStream(Path.ChangeExtension(ShpFil, ".dbf"), FileMode.Open, FileAccess.Read) : _DbfRed = New BinaryReader(_DbfStr)
+        _DbfStr.Seek(10, SeekOrigin.Begin) : _RecLen = _DbfRed.ReadInt16()
+        _DbfStr.Seek(32, SeekOrigin.Begin) : FldBin = _DbfRed.ReadBytes(32)
+        ' Field descriptors run up to the 0x0D mark: name, type, 4 bytes, length, decimals.
+        Do While FldBin.Length = 32 AndAlso FldBin(0) <> 13
+            Dim AddFld As New GenDataTable.DataField
+            AddFld.FldNam = Text.Encoding.ASCII.GetString(FldBin, 0, 11).Split(Chr(0))(0) : AddFld.FldTyp = Chr(FldBin(11))
+            AddFld.FldLen = FldBin(16) : AddFld.FldDec = FldBin(17)
+            _FldLst.Add(AddFld) : FldBin = _DbfRed.ReadBytes(32)
+        Loop
+    End Sub
+
+    ''' <summary>
     ''' RecInd is zero-based. With no .dbf reader open, the result is an empty dictionary.
     ''' </summary>
     Public Function ReadData(ByVal RecInd As Integer) As System.Collections.Generic.Dictionary(Of String, String)
@@ -552,14 +590,11 @@ Public Class ShapeFile
                 ' 44 bytes are the type, box, part count and point count. Two parts and 7 points
                 ' give (44 + 8 + 112) / 2 = 82 words.
                 CurLen = (44 + IndLst.Count * 4 + PntLst.Count * 16) / 2
-            Case 13
+            Case 13, 15
                 ' Adds a 16-byte Z range, 8 bytes per Z value, and the same again for measures.
                 CurLen = (44 + IndLst.Count * 4 + PntLst.Count * 16 + 16 + PntLst.Count * 8 + 16 + PntLst.Count * 8) / 2
             Case 5
                 CurLen = (44 + IndLst.Count * 4 + PntLst.Count * 16) / 2
-            Case 15
-                ' Only the Z range and Z values are counted, matching the write below.
-                CurLen = (44 + IndLst.Count * 4 + PntLst.Count * 16 + 16 + PntLst.Count * 8) / 2
         End Select
         GenBinary.WriteInt32(_ShpWrt, CurLen, -1)
 
@@ -581,7 +616,7 @@ Public Class ShapeFile
         Next ChkLen
 
         'Z Values
-        If _ShpTyp = 13 Then
+        If _ShpTyp = 13 Or _ShpTyp = 15 Then
             GenBinary.WriteDouble(_ShpWrt, MinMax.MinPoint.Z, 1) : GenBinary.WriteDouble(_ShpWrt, MinMax.MaxPoint.Z, 1)
             For ChkLen = 0 To PntLst.Count - 1
                 _ShpWrt.Write(PntLst(ChkLen).Z)
@@ -591,11 +626,6 @@ Public Class ShapeFile
             GenBinary.WriteDouble(_ShpWrt, 0, 1)
             For ChkLen = 0 To PntLst.Count - 1
                 _ShpWrt.Write(0.0)
-            Next ChkLen
-        ElseIf _ShpTyp = 15 Then
-            GenBinary.WriteDouble(_ShpWrt, MinMax.MinPoint.Z, 1) : GenBinary.WriteDouble(_ShpWrt, MinMax.MaxPoint.Z, 1)
-            For ChkLen = 0 To PntLst.Count - 1
-                _ShpWrt.Write(PntLst(ChkLen).Z)
             Next ChkLen
         End If
 
