@@ -439,6 +439,9 @@ Public Class CloudFile : Implements IDisposable
                         ' line with fewer than three fields throws.
                         LinStr = GenStrings.StripDouble(OurFil.ReadLine).Replace(" ", ",")
                         LinSym = New List(Of String)(LinStr.Split(","))
+                        ' A line that does not start with a number, such as the X,Y,Z header that
+                        ' Export writes, is no point.
+                        If Not IsNumeric(LinSym(0)) Then Continue Do
                         Dim NewRec As New CloudSupport.CloudPoint
                         NewRec.S = 1
                         NewRec.C = 0
@@ -775,8 +778,8 @@ Public Class CloudFile : Implements IDisposable
                         PntStr.BaseStream.Seek(19063, SeekOrigin.Begin)
                         If Not HdrOnl Then
                             ' Each record read is 19 bytes: three singles, four skipped bytes,
-                            ' then R, G, B; the loop stops once fewer than 20 bytes remain.
-                            Do While PntStr.BaseStream.Position <= PntStr.BaseStream.Length - 20
+                            ' then R, G, B; the loop stops once fewer than 19 bytes remain.
+                            Do While PntStr.BaseStream.Position <= PntStr.BaseStream.Length - 19
                                 Dim InqRec As New CloudSupport.CloudPoint
                                 InqRec.S = 1
                                 InqRec.C = 0
@@ -929,7 +932,7 @@ Public Class CloudFile : Implements IDisposable
                     GenBinary.WriteUInt32(NewFil, 1, 1) ' LevNum
                     GenBinary.WriteUInt32(NewFil, Me._DatLst.Count, 1) ' LevCnt
                     GenBinary.WriteByte(NewFil, 1, 1) ' LevOrd
-                    For PntInd As UInteger = 0 To Me._DatLst.Count - 1
+                    For PntInd As Integer = 0 To Me._DatLst.Count - 1
                         Dim OurRec As CloudSupport.CloudPoint = _DatLst(PntInd)
                         GenBinary.WriteDouble(NewFil, OurRec.X * UsrFac, 1)
                         GenBinary.WriteDouble(NewFil, OurRec.Y * UsrFac, 1)
@@ -949,13 +952,13 @@ Public Class CloudFile : Implements IDisposable
                     ' The class column is written only when HasClassifications is set.
                     If Not _HasCls Then
                         FilStr.WriteLine("X,Y,Z")
-                        For PntInd As UInteger = 0 To _DatLst.Count - 1
+                        For PntInd As Integer = 0 To _DatLst.Count - 1
                             Dim NewRec As CloudSupport.CloudPoint = _DatLst(PntInd)
                             FilStr.WriteLine("{0},{1},{2}", NewRec.X, NewRec.Y, NewRec.Z)
                         Next
                     Else
                         FilStr.WriteLine("X,Y,Z,Class")
-                        For PntInd As UInteger = 0 To _DatLst.Count - 1
+                        For PntInd As Integer = 0 To _DatLst.Count - 1
                             Dim NewRec As CloudSupport.CloudPoint = _DatLst(PntInd)
                             FilStr.WriteLine("{0},{1},{2},{3}", NewRec.X, NewRec.Y, NewRec.Z, NewRec.C)
                         Next
@@ -1007,7 +1010,7 @@ Public Class CloudFile : Implements IDisposable
                     ' EndPos is the end of the header and, with no variable length records
                     ' written, also where point data starts.
                     Dim EndPos As Integer = NewFil.BaseStream.Position
-                    For PntInd As UInteger = 0 To _DatLst.Count - 1
+                    For PntInd As Integer = 0 To _DatLst.Count - 1
                         Dim AryRec As CloudSupport.CloudPoint = _DatLst(PntInd)
                         ' Coordinates are stored as whole multiples of XyzSca from the minimum
                         ' corner, which is also the header offset, so a reader gets stored * 0.01
@@ -1055,7 +1058,7 @@ Public Class CloudFile : Implements IDisposable
                     LasRtn = LasFil.open_writer(FilNam, True)
                     If LasRtn = 0 Then
                         Dim XyzAry(2) As Double
-                        For PntInd As UInteger = 0 To _DatLst.Count - 1
+                        For PntInd As Integer = 0 To _DatLst.Count - 1
                             Dim AryRec As CloudSupport.CloudPoint = _DatLst(PntInd)
                             XyzAry(0) = AryRec.X : XyzAry(1) = AryRec.Y : XyzAry(2) = AryRec.Z
                             LasFil.set_coordinates(XyzAry)
@@ -1084,7 +1087,7 @@ Public Class CloudFile : Implements IDisposable
                     PntStr.Write(_DatLst.Count)
                     PntStr.Write(_MinEas) : PntStr.Write(_MinNor) : PntStr.Write(_MinElv)
                     PntStr.Write(_MaxEas) : PntStr.Write(_MaxNor) : PntStr.Write(_MaxElv)
-                    For CryInd As UInteger = 0 To _DatLst.Count - 1
+                    For CryInd As Integer = 0 To _DatLst.Count - 1
                         Dim OutRec As CloudSupport.CloudPoint = _DatLst(CryInd)
                         GenBinary.WriteDouble(PntStr, OutRec.X, 1)
                         GenBinary.WriteDouble(PntStr, OutRec.Y, 1)
@@ -1103,21 +1106,22 @@ Public Class CloudFile : Implements IDisposable
                     PcdFil.WriteLine("# .PCD v.7 - Point Cloud Data file format")
                     PcdFil.WriteLine("VERSION .7")
                     PcdFil.WriteLine("FIELDS x y z" & IIf(_HasCol, " rgb", ""))
-                    PcdFil.WriteLine("SIZE 4 4 4 4")
-                    PcdFil.WriteLine("TYPE F F F F")
-                    PcdFil.WriteLine("COUNT 1 1 1 1")
-                    PcdFil.WriteLine("WIDTH " & _MaxEas - _MinEas)
-                    PcdFil.WriteLine("HEIGHT " & _MaxNor - _MinNor)
+                    PcdFil.WriteLine("SIZE 4 4 4" & IIf(_HasCol, " 4", ""))
+                    PcdFil.WriteLine("TYPE F F F" & IIf(_HasCol, " U", ""))
+                    PcdFil.WriteLine("COUNT 1 1 1" & IIf(_HasCol, " 1", ""))
+                    ' An unorganized cloud is one row of all its points.
+                    PcdFil.WriteLine("WIDTH " & _DatLst.Count)
+                    PcdFil.WriteLine("HEIGHT 1")
                     PcdFil.WriteLine("VIEWPOINT 0 0 0 1 0 0 0")
                     PcdFil.WriteLine("POINTS " & _DatLst.Count)
                     PcdFil.WriteLine("DATA ascii")
                     If Not _HasCol Then
-                        For PntInd As UInteger = 0 To _DatLst.Count - 1
+                        For PntInd As Integer = 0 To _DatLst.Count - 1
                             Dim AryRec As CloudSupport.CloudPoint = _DatLst(PntInd)
                             PcdFil.WriteLine("{0} {1} {2}", AryRec.X, AryRec.Y, AryRec.Z)
                         Next
                     Else
-                        For PntInd As UInteger = 0 To _DatLst.Count - 1
+                        For PntInd As Integer = 0 To _DatLst.Count - 1
                             Dim AryRec As CloudSupport.CloudPoint = _DatLst(PntInd)
                             ' Packs color the way Import unpacks it: R 255, G 128, B 0 gives
                             ' 16744448.
@@ -1131,7 +1135,7 @@ Public Class CloudFile : Implements IDisposable
             Case ".PTS"
                 Using PtsFil As New StreamWriter(FilNam, False, System.Text.Encoding.ASCII)
                     PtsFil.WriteLine(_DatLst.Count)
-                    For PntInd As UInteger = 0 To _DatLst.Count - 1
+                    For PntInd As Integer = 0 To _DatLst.Count - 1
                         Dim PntRec As CloudSupport.CloudPoint = _DatLst(PntInd)
                         ' Fields four to seven carry class and RGB, the layout Import reads back.
                         PtsFil.WriteLine("{0} {1} {2} {3} {4} {5} {6}", PntRec.X, PntRec.Y, PntRec.Z, _
@@ -1142,7 +1146,7 @@ Public Class CloudFile : Implements IDisposable
                 OutOK = True
             Case ".XYZ"
                 Using XyzFil As New StreamWriter(FilNam, False, System.Text.Encoding.ASCII)
-                    For PntInd As UInteger = 0 To _DatLst.Count - 1
+                    For PntInd As Integer = 0 To _DatLst.Count - 1
                         Dim AryRec As CloudSupport.CloudPoint = _DatLst(PntInd)
                         XyzFil.WriteLine("{0} {1} {2}", AryRec.X, AryRec.Y, AryRec.Z)
                     Next
@@ -1151,7 +1155,7 @@ Public Class CloudFile : Implements IDisposable
                 OutOK = True
             Case ".XYZC"
                 Using XyzFil As New StreamWriter(FilNam, False, System.Text.Encoding.ASCII)
-                    For PntInd As UInteger = 0 To _DatLst.Count - 1
+                    For PntInd As Integer = 0 To _DatLst.Count - 1
                         Dim AryRec As CloudSupport.CloudPoint = _DatLst(PntInd)
                         XyzFil.WriteLine("{0},{1},{2},{3}", AryRec.X, AryRec.Y, AryRec.Z, AryRec.C)
                     Next
@@ -1160,7 +1164,7 @@ Public Class CloudFile : Implements IDisposable
                 OutOK = True
             Case ".XYZI"
                 Using XyzFil As New StreamWriter(FilNam, False, System.Text.Encoding.ASCII)
-                    For PntInd As UInteger = 0 To _DatLst.Count - 1
+                    For PntInd As Integer = 0 To _DatLst.Count - 1
                         Dim AryRec As CloudSupport.CloudPoint = _DatLst(PntInd)
                         XyzFil.WriteLine("{0},{1},{2},{3}", AryRec.X, AryRec.Y, AryRec.Z, AryRec.I)
                     Next
@@ -1313,7 +1317,7 @@ Public Class CloudFile : Implements IDisposable
                 Next
                 ' The progress bar moves only when the whole percentage changes, about 100 steps
                 ' to match ProgressInit.
-                PrgPrd = (PntInd / TotPnt) * 100
+                PrgPrd = (PntInd / Math.Max(TotPnt, 1)) * 100
                 If PrgPrd <> IntPrd Then
                     SupExtEditor.ProgressBump(SupExtEditor.ActEdt)
                     IntPrd = PrgPrd
@@ -1349,7 +1353,7 @@ Public Class CloudFile : Implements IDisposable
     ''' </summary>
     Public Sub SetElevations(ByVal NewElv As Double)
         Dim ChgRec As CloudSupport.CloudPoint = Nothing
-        For PntInd As UInteger = 0 To _DatLst.Count - 1
+        For PntInd As Integer = 0 To _DatLst.Count - 1
             ChgRec = _DatLst(PntInd)
             ChgRec.Z = NewElv
             _DatLst(PntInd) = ChgRec

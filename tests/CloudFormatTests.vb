@@ -11,30 +11,32 @@ Public Class CloudFormatTests
         New CloudSupport.CloudPoint With {.S = 1, .X = 1001.5, .Y = 2003.25, .Z = 12.5, .I = 40, .C = 5, .R = 10, .G = 20, .B = 30}}
 
     ''' <summary>
-    ''' Skip is the header line that CSV reads back as a point; IntFac what Import makes of intensity.
+    ''' IntFac is what Import makes of intensity. An empty cloud exports too.
     ''' </summary>
     <Theory>
-    <InlineData(".cl3", 0, 100, False, True)>
-    <InlineData(".csv", 1, 0, False, False)>
-    <InlineData(".las", 0, 1, True, True)>
-    <InlineData(".laz", 0, 0, True, True)>
-    <InlineData(".mpb", 0, 1, True, True)>
-    <InlineData(".pcd", 0, 0, False, True)>
-    <InlineData(".pts", 0, 0, True, True)>
-    <InlineData(".xyz", 0, 0, False, False)>
-    <InlineData(".xyzc", 0, 0, True, False)>
-    <InlineData(".xyzi", 0, 1, False, False)>
-    Public Sub ExportReadsBack(ByVal Ext As String, ByVal Skip As Integer, ByVal IntFac As Integer, ByVal HasCls As Boolean, ByVal HasCol As Boolean)
+    <InlineData(".cl3", 100, False, True)>
+    <InlineData(".csv", 0, False, False)>
+    <InlineData(".las", 1, True, True)>
+    <InlineData(".laz", 0, True, True)>
+    <InlineData(".mpb", 1, True, True)>
+    <InlineData(".pcd", 0, False, True)>
+    <InlineData(".pts", 0, True, True)>
+    <InlineData(".xyz", 0, False, False)>
+    <InlineData(".xyzc", 0, True, False)>
+    <InlineData(".xyzi", 1, False, False)>
+    Public Sub ExportReadsBack(ByVal Ext As String, ByVal IntFac As Integer, ByVal HasCls As Boolean, ByVal HasCol As Boolean)
         Dim OutFil As String = CloudFileTests.TempFile(Ext)
         Using Cloud As New CloudFile
+            Assert.True(Cloud.Export(OutFil))
             Cloud.AddList(Points.ToList)
             Assert.True(Cloud.Export(OutFil))
         End Using
+        If Ext = ".pcd" Then Assert.Equal({"SIZE 4 4 4 4", "TYPE F F F U", "COUNT 1 1 1 1", "WIDTH 2", "HEIGHT 1"}, File.ReadLines(OutFil).Skip(3).Take(5))
         Using Cloud As New CloudFile
             Cloud.Import(OutFil)
-            Assert.Equal(CUInt(Points.Length + Skip), Cloud.Count)
+            Assert.Equal(CUInt(Points.Length), Cloud.Count)
             For Ind As Integer = 0 To Points.Length - 1
-                Dim Want As CloudSupport.CloudPoint = Points(Ind), Got As CloudSupport.CloudPoint = Cloud.Record(Ind + Skip)
+                Dim Want As CloudSupport.CloudPoint = Points(Ind), Got As CloudSupport.CloudPoint = Cloud.Record(Ind)
                 Assert.Equal(Want.X, Got.X, 6) : Assert.Equal(Want.Y, Got.Y, 6) : Assert.Equal(Want.Z, Got.Z, 6)
                 Assert.Equal(Want.I * IntFac, Got.I)
                 Assert.Equal(If(HasCls, Want.C, 0), Got.C)
@@ -118,7 +120,6 @@ Public Class CloudFormatTests
             For Each Val As Single In {1.5F, 2.5F}
                 Wrt.Write(Val) : Wrt.Write(Val * 2) : Wrt.Write(Val * 3) : Wrt.Write(0) : Wrt.Write(New Byte() {10, 20, CByte(Val * 10)})
             Next
-            Wrt.Write(CByte(0))
         End Using
         Using Cloud As New CloudFile
             Cloud.Import(PcgFil)
