@@ -380,10 +380,16 @@ Public Class ShapeFile
                 For CurInd = 0 To NumPnt - 1
                     ZvlLst.Add(_ShpRed.ReadDouble())
                 Next CurInd
-                _ShpRed.BaseStream.Seek(16, SeekOrigin.Current)
-                For CurInd = 0 To NumPnt - 1
-                    MeaLst.Add(_ShpRed.ReadDouble())
-                Next CurInd
+                ' The measure block is optional: it is read only when the record's content length
+                ' holds it, and its measures are zero otherwise.
+                If _ConLst(RecInd) * 2 >= 76 + NumPrt * 4 + NumPnt * 32 Then
+                    _ShpRed.BaseStream.Seek(16, SeekOrigin.Current)
+                    For CurInd = 0 To NumPnt - 1
+                        MeaLst.Add(_ShpRed.ReadDouble())
+                    Next CurInd
+                Else
+                    GenDouble.AddValues(MeaLst, NumPnt, 0)
+                End If
             Else
                 GenDouble.AddValues(ZvlLst, NumPnt, 0)
                 GenDouble.AddValues(MeaLst, NumPnt, 0)
@@ -416,12 +422,13 @@ Public Class ShapeFile
                     End Select
 
                     'Measure Values
-                    If MeaLst.Count < PntLst.Count Then
-                        MeaLst.Add(MeaLst(0))
-                    ElseIf MeaLst.Count > PntLst.Count Then
-                        MeaLst.RemoveAt(MeaLst.Count - 1)
+                    Dim PrtMea As List(Of Double) = MeaLst.GetRange(LstInd, PntCnt)
+                    If PrtMea.Count < PntLst.Count Then
+                        PrtMea.Add(PrtMea(0))
+                    ElseIf PrtMea.Count > PntLst.Count Then
+                        PrtMea.RemoveAt(PrtMea.Count - 1)
                     End If
-                    _MeaLst.Add(MeaLst) : ReadPoints.Add(PntLst)
+                    _MeaLst.Add(PrtMea) : ReadPoints.Add(PntLst)
                 End If
             Next CurInd
         Else
@@ -432,10 +439,10 @@ Public Class ShapeFile
 
     ''' <summary>
     ''' Keys are matched to field names case-insensitively, and the first matching key wins. A field
-    ''' with no matching key adds nothing to the record.
+    ''' with no matching key is left blank.
     ''' </summary>
     Public Sub WriteData(ByVal DatDic As System.Collections.Generic.Dictionary(Of String, String))
-        Dim DatVal As String, StrVal As String, WrnFld As String
+        Dim DatVal As String, StrVal As String, WrnFld As String, FldEnd As Integer
 
         'Write Data Header
         If Not _DbfHed Then
@@ -488,6 +495,7 @@ Public Class ShapeFile
                     Exit For
                 End If
             Next AddPar
+            FldEnd += FldVal.FldLen : DatVal = DatVal.PadRight(FldEnd)
         Next FldVal
         ' A space deletion flag marks the record as not deleted.
         GenBinary.WriteString(_DbfWrt, " ", 0, False)

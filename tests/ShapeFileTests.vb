@@ -76,10 +76,18 @@ Public Class ShapeFileTests
         End Using
         Dim PlyFil As String = WriteSet(ShapeSupport.ShapeType.PolygonZ, Sub(Shape)
                                                                             Shape.WritePoints(New List(Of List(Of Point3d)) From {Ring(0, 5), Ring(3, 7)})
-                                                                            Shape.WriteData(New Dictionary(Of String, String) From {{"NAME", "Two"}, {"AREA", "12.5"}})
+                                                                            Shape.WriteData(New Dictionary(Of String, String) From {{"AREA", "12.5"}})
                                                                             Shape.WritePoints(New List(Of List(Of Point3d)) From {Ring(9, 1)})
                                                                             Shape.WriteData(New Dictionary(Of String, String) From {{"NAME", "One"}, {"AREA", "3"}})
                                                                         End Sub)
+        ' Measures are optional in PolygonZ: the last record leaves out its 48-byte block, and its
+        ' index entry says 80 words.
+        Using ShpStr As FileStream = File.Open(PlyFil, FileMode.Open)
+            ShpStr.SetLength(ShpStr.Length - 48)
+        End Using
+        Using ShxStr As FileStream = File.Open(Path.ChangeExtension(PlyFil, ".shx"), FileMode.Open)
+            ShxStr.Seek(-1, SeekOrigin.End) : ShxStr.WriteByte(80)
+        End Using
         Using Shape As New ShapeFile
             Shape.Open(PlyFil)
             Assert.Equal(2UI, Shape.Count)
@@ -88,7 +96,7 @@ Public Class ShapeFileTests
             Assert.Equal(2, Parts.Count)
             ' Each ring comes back closed.
             Assert.Equal(Ring(3, 7).Concat({New Point3d(3, 0, 7)}), Parts(1))
-            Assert.Equal(2, Shape.Measures.Count)
+            Assert.Equal({5, 5}, Shape.Measures.Select(Function(Mea) Mea.Count))
             Assert.Equal("12.50", Shape.ReadData(0)("AREA"))
             Assert.Equal(5, Shape.ReadPoints(1)(0).Count)
             Assert.Equal(5, Shape.Measures(0).Count)
