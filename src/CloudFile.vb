@@ -380,27 +380,27 @@ Public Class CloudFile : Implements IDisposable
                     If CL3Str = "CL3" Then
                         OurFil.BaseStream.Seek(0, SeekOrigin.Begin)
                         Dim VerStr As String = New String(OurFil.ReadChars(32))
-                        Dim DRGStr As String = New String(OurFil.ReadChars(12))
+                        Dim DrgStr As String = New String(OurFil.ReadChars(12))
                         Dim MulStr As String = New String(OurFil.ReadChars(4))
                         Dim ScaStr As String = New String(OurFil.ReadChars(4))
                         ' When either field lacks the dot, nothing is loaded and no message is
                         ' shown.
                         If MulStr.Substring(1, 1) = "." And ScaStr.Substring(1, 1) = "." Then
-                            Dim LiaStr As String = New String(OurFil.ReadChars(12))
-                            Dim LOBStr As String = New String(OurFil.ReadChars(8))
-                            Dim EXTSTR As String = New String(OurFil.ReadChars(6))
-                            Dim UstDbl As Double = OurFil.ReadSingle ' South
-                            Dim UswDbl As Double = OurFil.ReadSingle ' West
-                            Dim UsbDbl As Double = OurFil.ReadSingle ' Bottom
-                            Dim UsnDbl As Double = OurFil.ReadSingle ' North
-                            Dim UseDbl As Double = OurFil.ReadSingle ' East
-                            Dim UstDou As Double = OurFil.ReadSingle ' Top
-                            Dim VarFlt As Single = OurFil.ReadSingle ' VariableMin
-                            Dim VarMax As Single = OurFil.ReadSingle ' VariableMax
-                            Dim BytAry As Byte = OurFil.ReadByte
-                            Dim NewCnt As Integer = OurFil.ReadUInt32
+                            Dim OwnStr As String = New String(OurFil.ReadChars(12))
+                            Dim DatStr As String = New String(OurFil.ReadChars(8))
+                            Dim TimStr As String = New String(OurFil.ReadChars(6))
+                            Dim SthVal As Double = OurFil.ReadSingle
+                            Dim WstVal As Double = OurFil.ReadSingle
+                            Dim BotVal As Double = OurFil.ReadSingle
+                            Dim NrtVal As Double = OurFil.ReadSingle
+                            Dim EstVal As Double = OurFil.ReadSingle
+                            Dim TopVal As Double = OurFil.ReadSingle
+                            Dim VarMin As Single = OurFil.ReadSingle
+                            Dim VarMax As Single = OurFil.ReadSingle
+                            Dim HasClr As Byte = OurFil.ReadByte
+                            Dim LevNum As Integer = OurFil.ReadUInt32
                             Dim LevCnt As Integer = OurFil.ReadUInt32
-                            Dim OrdFlt As Byte = OurFil.ReadByte ' Order
+                            Dim LevOrd As Byte = OurFil.ReadByte
                             If Not HdrOnl Then
                                 ' LevCnt, the second of the two counts, drives the point loop.
                                 For LevInd As Integer = 1 To LevCnt
@@ -412,7 +412,7 @@ Public Class CloudFile : Implements IDisposable
                                     AddRec.Z = GenDouble.MultiplyBy(OurFil.ReadDouble, MulFac)
                                     ' Intensity is kept as the file's value times 100.
                                     AddRec.I = OurFil.ReadSingle * 100
-                                    If BytAry = 1 Then
+                                    If HasClr = 1 Then
                                         AddRec.R = OurFil.ReadByte
                                         AddRec.G = OurFil.ReadByte
                                         AddRec.B = OurFil.ReadByte
@@ -456,9 +456,9 @@ Public Class CloudFile : Implements IDisposable
                 End Using
             Case ".E57"
                 ' The helper is unpacked into the temp folder, run, and deleted again below.
-                Dim PocSpc As String = String.Concat(IO.Path.GetTempPath, "E57Unpack.exe")
-                Dim VbeSpc As String = String.Concat(My.Application.Info.DirectoryPath, "\SupportExec.bin")
-                GenCompression.DecompressFile(VbeSpc, IO.Path.GetFileName(PocSpc), IO.Path.GetTempPath)
+                Dim ExeSpc As String = String.Concat(IO.Path.GetTempPath, "E57Unpack.exe")
+                Dim BinSpc As String = String.Concat(My.Application.Info.DirectoryPath, "\SupportExec.bin")
+                GenCompression.DecompressFile(BinSpc, IO.Path.GetFileName(ExeSpc), IO.Path.GetTempPath)
                 ' A new GUID-named folder gives each run its own output, so the single-CSV check
                 ' below sees only this file's results.
                 Dim NewDir As String = IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString)
@@ -467,24 +467,24 @@ Public Class CloudFile : Implements IDisposable
                 SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Unpacking E57 File ... ", False)
                 ' DoEvents lets the editor show the message before the blocking wait.
                 GenSystem.DoEvents()
-                Using PocYeh As New Process
-                    With PocYeh
+                Using UnpPrc As New Process
+                    With UnpPrc
                         .StartInfo.UseShellExecute = False
                         .StartInfo.RedirectStandardOutput = True
                         .StartInfo.CreateNoWindow = True
                         .StartInfo.Arguments = String.Concat(GenStrings.InQuotes(FilNam, """"), " --dst ", GenStrings.InQuotes(NewDir, """"))
-                        .StartInfo.FileName = PocSpc
+                        .StartInfo.FileName = ExeSpc
                         .Start()
                         .WaitForExit()
                     End With
                 End Using
                 SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Unpacking E57 File ... " & Now.Subtract(ThnTim).TotalSeconds.ToString("0.0000 Seconds"), True)
                 GenSystem.DoEvents()
-                Dim BysFls As String() = IO.Directory.GetFiles(NewDir, "*.csv")
+                Dim CsvFls As String() = IO.Directory.GetFiles(NewDir, "*.csv")
                 ' Points load only when exactly one CSV was produced; with none or several nothing
                 ' is loaded, and the folder is still deleted.
-                If BysFls.Length = 1 Then
-                    Using TxtFil As New StreamReader(BysFls(0), System.Text.Encoding.Default)
+                If CsvFls.Length = 1 Then
+                    Using TxtFil As New StreamReader(CsvFls(0), System.Text.Encoding.Default)
                         Dim LinStr As String
                         Dim LinSym As List(Of String)
                         Do While TxtFil.Peek >= 0
@@ -510,7 +510,7 @@ Public Class CloudFile : Implements IDisposable
                     End Using
                 End If
                 IO.Directory.Delete(NewDir, True)
-                IO.File.Delete(PocSpc)
+                IO.File.Delete(ExeSpc)
                 _ValFil = True
             Case ".LAS"
                 Dim DatLen As Short = 0
@@ -550,7 +550,7 @@ Public Class CloudFile : Implements IDisposable
                         ' 32-bit count, which 1.4 files may leave at zero.
                         If VerMaj = 1 And VerMin = 4 Then
                             NewFil.ReadChars(20) ' Prepadded Bytes
-                            TotPnt = NewFil.ReadUInt64 ' Generate New Count
+                            TotPnt = NewFil.ReadUInt64 ' Number of Point Records
                         End If
                         If Not HdrOnl Then
                             ' When Limits is set and the header box lies wholly outside it, no
@@ -674,7 +674,7 @@ Public Class CloudFile : Implements IDisposable
                         If Not HdrOnl Then
                             If HeaderPass() Then
                                 If TxtStr.EndsWith("01") Then
-                                    For CryInd As UInteger = 1 To PntCnt
+                                    For PntInd As UInteger = 1 To PntCnt
                                         Dim InqRec As New CloudSupport.CloudPoint
                                         InqRec.S = 1
                                         InqRec.C = 0
@@ -686,7 +686,7 @@ Public Class CloudFile : Implements IDisposable
                                         _DatLst.Add(InqRec)
                                     Next
                                 ElseIf TxtStr.EndsWith("02") Then
-                                    For CryInd As UInteger = 1 To PntCnt
+                                    For PntInd As UInteger = 1 To PntCnt
                                         Dim InqRec As New CloudSupport.CloudPoint
                                         InqRec.S = 1
                                         InqRec.X = PntStr.ReadDouble
@@ -712,8 +712,7 @@ Public Class CloudFile : Implements IDisposable
                 _ValFil = True
             Case ".PCD"
                 Using PcdFil As New StreamReader(FilNam)
-                    Dim PcdLin As String = Nothing
-                    PcdLin = PcdFil.ReadLine
+                    Dim PcdLin As String = PcdFil.ReadLine
                     ' Header lines are taken by position, not keyword, so VERSION through DATA
                     ' must appear in exactly this order with nothing between them. Only ascii data
                     ' is loaded.
@@ -732,8 +731,8 @@ Public Class CloudFile : Implements IDisposable
                             Dim PcdRgb As Integer = 0
                             Dim PcdTot As Integer = GenStrings.ToInteger(PcdPts)
                             For PntInd As Long = 1 To PcdTot
-                                Dim PcdIdx As String = PcdFil.ReadLine
-                                Dim PcdCol As New List(Of String)(PcdIdx.Split(" "))
+                                Dim PcdRow As String = PcdFil.ReadLine
+                                Dim PcdCol As New List(Of String)(PcdRow.Split(" "))
                                 Dim NewRec As New CloudSupport.CloudPoint
                                 NewRec.S = 1
                                 NewRec.C = 0
@@ -759,10 +758,10 @@ Public Class CloudFile : Implements IDisposable
             Case ".PCG"
                 Using PntStr As New BinaryReader(IO.File.OpenRead(FilNam), System.Text.Encoding.ASCII)
                     PntStr.BaseStream.Seek(0, SeekOrigin.Begin)                         ' Start
-                    Dim PgcStr As String = New String(PntStr.ReadChars(3))
-                    If PgcStr.StartsWith("PCG") Then
-                        Dim PgcVer As Byte = PntStr.ReadByte
-                        Dim PgcPrc As Byte = PntStr.ReadByte
+                    Dim PcgStr As String = New String(PntStr.ReadChars(3))
+                    If PcgStr.StartsWith("PCG") Then
+                        Dim PcgVer As Byte = PntStr.ReadByte
+                        Dim PcgPrc As Byte = PntStr.ReadByte
                         PntStr.ReadBytes(6)                                             ' AECH>
                         PntStr.ReadBytes(8)                                             ' FILEH>
                         _MinEas = PntStr.ReadDouble
@@ -772,8 +771,8 @@ Public Class CloudFile : Implements IDisposable
                         _MaxNor = PntStr.ReadDouble
                         _MaxElv = PntStr.ReadDouble
                         Dim OrgEas As Double = PntStr.ReadDouble
-                        Dim OrgElv As Double = PntStr.ReadDouble
                         Dim OrgNor As Double = PntStr.ReadDouble
+                        Dim OrgElv As Double = PntStr.ReadDouble
                         ' Point data is read from a fixed offset, not one taken from the header.
                         PntStr.BaseStream.Seek(19063, SeekOrigin.Begin)
                         If Not HdrOnl Then
@@ -786,8 +785,8 @@ Public Class CloudFile : Implements IDisposable
                                 ' Coordinates are stored as singles relative to the origin values
                                 ' read above.
                                 InqRec.X = OrgEas + PntStr.ReadSingle
-                                InqRec.Y = OrgElv + PntStr.ReadSingle
-                                InqRec.Z = OrgNor + PntStr.ReadSingle
+                                InqRec.Y = OrgNor + PntStr.ReadSingle
+                                InqRec.Z = OrgElv + PntStr.ReadSingle
                                 PntStr.ReadBytes(4)
                                 InqRec.R = PntStr.ReadByte
                                 InqRec.G = PntStr.ReadByte
@@ -833,13 +832,12 @@ Public Class CloudFile : Implements IDisposable
                     NewFil.Close()
                 End Using
                 _ValFil = True
-                _ValFil = True
             Case ".XYZ"
                 Dim SepVal As String = ""
                 Dim CurLin As String = ""
-                Using PtsFil As New StreamReader(FilNam, System.Text.Encoding.Default)
-                    Do While PtsFil.Peek >= 0
-                        CurLin = PtsFil.ReadLine.Trim
+                Using XyzFil As New StreamReader(FilNam, System.Text.Encoding.Default)
+                    Do While XyzFil.Peek >= 0
+                        CurLin = XyzFil.ReadLine.Trim
                         ' The separator comes from the first line holding a comma or space, comma
                         ' first, and then stays fixed for the file.
                         If SepVal.Length = 0 Then
@@ -860,7 +858,7 @@ Public Class CloudFile : Implements IDisposable
                         Me.UpdateExtents(NewRec)
                         _DatLst.Add(NewRec)
                     Loop
-                    PtsFil.Close()
+                    XyzFil.Close()
                 End Using
                 _ValFil = True
             Case ".XYZC", ".XYZI"
@@ -1072,8 +1070,8 @@ Public Class CloudFile : Implements IDisposable
                             LasRtn = LasFil.write_point()
                             If LasRtn <> 0 Then Exit For
                         Next
-                        Dim LasKil As Integer = LasFil.close_writer()
-                        OutOK = IIf(LasRtn = 0, True, False)
+                        LasFil.close_writer()
+                        OutOK = (LasRtn = 0)
                         LasFil = Nothing
                     End If
                 End If
@@ -1087,8 +1085,8 @@ Public Class CloudFile : Implements IDisposable
                     PntStr.Write(_DatLst.Count)
                     PntStr.Write(_MinEas) : PntStr.Write(_MinNor) : PntStr.Write(_MinElv)
                     PntStr.Write(_MaxEas) : PntStr.Write(_MaxNor) : PntStr.Write(_MaxElv)
-                    For CryInd As Integer = 0 To _DatLst.Count - 1
-                        Dim OutRec As CloudSupport.CloudPoint = _DatLst(CryInd)
+                    For PntInd As Integer = 0 To _DatLst.Count - 1
+                        Dim OutRec As CloudSupport.CloudPoint = _DatLst(PntInd)
                         GenBinary.WriteDouble(PntStr, OutRec.X, 1)
                         GenBinary.WriteDouble(PntStr, OutRec.Y, 1)
                         GenBinary.WriteDouble(PntStr, OutRec.Z, 1)
@@ -1176,9 +1174,8 @@ Public Class CloudFile : Implements IDisposable
     End Function
 
     Public Sub ApplyBoundary(ByVal PntLst As List(Of Point3d))
-        Dim BndExt As New Autodesk.AutoCAD.DatabaseServices.Extents3d()
-        Dim CurPnt As New Point3d()
-        BndExt = SupExtPoint3d.Extents(PntLst)
+        Dim BndExt As Autodesk.AutoCAD.DatabaseServices.Extents3d = SupExtPoint3d.Extents(PntLst)
+        Dim CurPnt As Point3d
         For PntInd As Integer = 0 To _DatLst.Count - 1
             Dim TstRec As CloudSupport.CloudPoint = _DatLst(PntInd)
             If TstRec.S = 1 Then
@@ -1275,10 +1272,10 @@ Public Class CloudFile : Implements IDisposable
     ''' </summary>
     Public Sub ApplyRelative(ByVal HorTol As Double, ByVal VerTol As Double, ByVal RetInt As Integer)
         Dim IntPrd As Integer
-        Dim DifDbl As Double
+        Dim DifElv As Double
         Dim DifEas As Double
         Dim DifNor As Double
-        Dim DifXyz As Double
+        Dim DifHor As Double
         Dim PrgPrd As Integer
         Dim TstRec As CloudSupport.CloudPoint = Nothing
         Dim TotPnt As Integer = _DatLst.Count - 1
@@ -1290,22 +1287,22 @@ Public Class CloudFile : Implements IDisposable
                     If _DatLst(CpnInd).S = 1 Then
                         If Not PntInd.Equals(CpnInd) Then
                             ' Check Variance
-                            DifDbl = _DatLst(PntInd).Z - _DatLst(CpnInd).Z
-                            If Math.Abs(DifDbl) <= VerTol Then
+                            DifElv = _DatLst(PntInd).Z - _DatLst(CpnInd).Z
+                            If Math.Abs(DifElv) <= VerTol Then
                                 ' Check Horizontal
                                 DifEas = _DatLst(PntInd).X - _DatLst(CpnInd).X
                                 DifNor = _DatLst(PntInd).Y - _DatLst(CpnInd).Y
-                                DifXyz = Math.Sqrt(DifNor * DifNor + DifEas * DifEas)
-                                If DifXyz <= HorTol Then
+                                DifHor = Math.Sqrt(DifNor * DifNor + DifEas * DifEas)
+                                If DifHor <= HorTol Then
                                     ' With RetInt -1 the current point is turned off when it is
                                     ' the higher of the pair; with RetInt 1 the compared point is
                                     ' turned off when it is the higher. Equal elevations and other
                                     ' RetInt values turn nothing off.
-                                    If RetInt = -1 And DifDbl > 0.0 Then
+                                    If RetInt = -1 And DifElv > 0.0 Then
                                         TstRec = _DatLst(PntInd)
                                         TstRec.S = 0
                                         _DatLst(PntInd) = TstRec
-                                    ElseIf RetInt = 1 And DifDbl < 0.0 Then
+                                    ElseIf RetInt = 1 And DifElv < 0.0 Then
                                         TstRec = _DatLst(CpnInd)
                                         TstRec.S = 0
                                         _DatLst(CpnInd) = TstRec
