@@ -218,7 +218,7 @@ Public Class ShapeFile
 
     Public Sub AddField(ByVal FldNam As String, ByVal FldTyp As String, ByVal FldLen As Integer, Optional ByVal FldDec As Integer = 0)
         Dim AddFld As New GenDataTable.DataField
-        AddFld.FldNam = FldNam : AddFld.FldTyp = FldTyp.Substring(0) : AddFld.FldLen = FldLen : AddFld.FldDec = FldDec
+        AddFld.FldNam = FldNam : AddFld.FldTyp = FldTyp : AddFld.FldLen = FldLen : AddFld.FldDec = FldDec
         _FldLst.Add(AddFld)
     End Sub
 
@@ -245,7 +245,7 @@ Public Class ShapeFile
         DbfFil = Path.ChangeExtension(_ShpStr.Name, ".dbf")
         File.Delete(DbfFil) : _DbfStr = New FileStream(DbfFil, FileMode.CreateNew, FileAccess.ReadWrite)
         _DbfWrt = New BinaryWriter(_DbfStr) : GenBinary.WriteByte(_DbfWrt, 3, 1)
-        GenBinary.WriteString(_DbfWrt, Chr("&H75"), 0, False) : GenBinary.WriteString(_DbfWrt, Chr("&H08"), 0, False) : GenBinary.WriteString(_DbfWrt, Chr("&H1D"), 0, False) 'Date Record Last Updated
+        GenBinary.WriteString(_DbfWrt, Chr(&H75), 0, False) : GenBinary.WriteString(_DbfWrt, Chr(&H08), 0, False) : GenBinary.WriteString(_DbfWrt, Chr(&H1D), 0, False) 'Date Record Last Updated
         ' Record count placeholder, patched in Dispose.
         GenBinary.WriteInt32(_DbfWrt, 0, 1)
     End Sub
@@ -292,7 +292,7 @@ Public Class ShapeFile
     ''' RecInd is zero-based. With no .dbf reader open, the result is an empty dictionary.
     ''' </summary>
     Public Function ReadData(ByVal RecInd As Integer) As System.Collections.Generic.Dictionary(Of String, String)
-        Dim Ind As Integer, Pos As Long, Typ As String, Dat As String, Bin() As Byte
+        Dim Ind As Integer, Pos As Long, Dat As String, Bin() As Byte
 
         'Read data
         ReadData = New System.Collections.Generic.Dictionary(Of String, String)
@@ -303,15 +303,15 @@ Public Class ShapeFile
             Pos = 32 + _FldLst.Count * 32 + RecInd * _RecLen + 1
             ' Ind starts at 1 to skip the deletion flag byte that begins each record.
             _DbfStr.Seek(Pos, SeekOrigin.Begin) : Bin = _DbfRed.ReadBytes(_RecLen) : Dat = "" : Ind = 1
-            For Each FldNam As GenDataTable.DataField In _FldLst
+            For Each FldVal As GenDataTable.DataField In _FldLst
                 ' Field lengths are byte counts, so offsets advance by FldLen and not by
                 ' characters.
-                Dat = Text.Encoding.UTF8.GetString(Bin, Ind, FldNam.FldLen).Trim
-                If FldNam.FldTyp = "F" Then If Dat.ToUpper.Contains("E+") Then Dat = GenStrings.ToDouble(Dat).ToString
+                Dat = Text.Encoding.UTF8.GetString(Bin, Ind, FldVal.FldLen).Trim
+                If FldVal.FldTyp = "F" Then If Dat.ToUpper.Contains("E+") Then Dat = GenStrings.ToDouble(Dat).ToString
                 ' When field names repeat, the first value is kept.
-                If Not ReadData.ContainsKey(FldNam.FldNam) Then ReadData.Add(FldNam.FldNam, Dat)
-                Ind += FldNam.FldLen
-            Next FldNam
+                If Not ReadData.ContainsKey(FldVal.FldNam) Then ReadData.Add(FldVal.FldNam, Dat)
+                Ind += FldVal.FldLen
+            Next FldVal
         End If
     End Function
 
@@ -320,7 +320,6 @@ Public Class ShapeFile
     ''' the origin.
     ''' </summary>
     Public Function ReadPoint(ByVal PntInd As Integer) As Point3d
-        Dim LstPnt As New Point3d, CurPnt As Point3d
 
         'Initialize Variables
         _MeaVal = 0
@@ -333,20 +332,17 @@ Public Class ShapeFile
 
             'Read Point
             ChkX = _ShpRed.ReadDouble() : ChkY = _ShpRed.ReadDouble()
-            CurPnt = New Point3d(ChkX, ChkY, 0)
-            Return CurPnt
+            Return New Point3d(ChkX, ChkY, 0)
         ElseIf _ShpTyp = 11 Then
             Dim ChkX As Double, ChkY As Double, ChkZ As Double
             ChkX = _ShpRed.ReadDouble() : ChkY = _ShpRed.ReadDouble() : ChkZ = _ShpRed.ReadDouble() : _MeaVal = _ShpRed.ReadDouble()
-            CurPnt = New Point3d(ChkX, ChkY, ChkZ)
-            Return CurPnt
+            Return New Point3d(ChkX, ChkY, ChkZ)
         ElseIf _ShpTyp = 21 Then
             Dim ChkX As Double, ChkY As Double
             ChkX = _ShpRed.ReadDouble() : ChkY = _ShpRed.ReadDouble() : _MeaVal = _ShpRed.ReadDouble()
-            CurPnt = New Point3d(ChkX, ChkY, 0)
-            Return CurPnt
+            Return New Point3d(ChkX, ChkY, 0)
         End If
-        Return LstPnt
+        Return New Point3d
     End Function
 
     Public Function ReadPoints(ByVal RecInd As Integer) As List(Of List(Of Point3d))
@@ -396,7 +392,7 @@ Public Class ShapeFile
             End If
 
             'Initialize Variables
-            Dim XvlVal As Double, YvlVal As Double, ZvlVal As Double, MeaVal As Double, PntInd As Integer, PntCnt As Integer
+            Dim XvlVal As Double, YvlVal As Double, ZvlVal As Double, PntInd As Integer, PntCnt As Integer
 
             'Extract Polylines
             For CurInd = 0 To NumPrt - 1
@@ -442,7 +438,7 @@ Public Class ShapeFile
     ''' with no matching key is left blank.
     ''' </summary>
     Public Sub WriteData(ByVal DatDic As System.Collections.Generic.Dictionary(Of String, String))
-        Dim DatVal As String, StrVal As String, WrnFld As String, FldEnd As Integer
+        Dim DatVal As String, StrVal As String, PadStr As String, FldEnd As Integer
 
         'Write Data Header
         If Not _DbfHed Then
@@ -465,7 +461,7 @@ Public Class ShapeFile
                 GenBinary.WriteByte(_DbfWrt, FldVal.FldDec, 1)
                 GenBinary.WriteByte(_DbfWrt, 0, 14)
             Next FldVal
-            GenBinary.WriteString(_DbfWrt, Chr("&H0D"), 0, False)
+            GenBinary.WriteString(_DbfWrt, Chr(&H0D), 0, False)
             _DbfHed = True
         End If
 
@@ -488,8 +484,8 @@ Public Class ShapeFile
                     If StrVal.Length > FldVal.FldLen Then
                         StrVal = StrVal.Substring(0, FldVal.FldLen)
                     ElseIf StrVal.Length < FldVal.FldLen Then
-                        WrnFld = StrDup(FldVal.FldLen - StrVal.Length, " "c)
-                        StrVal = IIf(FldVal.FldTyp = "C", StrVal & WrnFld, WrnFld & StrVal)
+                        PadStr = StrDup(FldVal.FldLen - StrVal.Length, " "c)
+                        StrVal = IIf(FldVal.FldTyp = "C", StrVal & PadStr, PadStr & StrVal)
                     End If
                     DatVal &= StrVal
                     Exit For
@@ -535,7 +531,7 @@ Public Class ShapeFile
         For Ind As Integer = 0 To _ConLst.Count - 1
             ' Offsets are in 16-bit words.
             GenBinary.WriteInt32(ShxWrt, _PosLst(Ind) \ 2, -1) 'Record Offset
-            GenBinary.WriteInt32(ShxWrt, CType(_ConLst(Ind), Integer), -1) 'Content Length
+            GenBinary.WriteInt32(ShxWrt, _ConLst(Ind), -1) 'Content Length
         Next Ind
 
         'Close Shape Index File
@@ -575,7 +571,7 @@ Public Class ShapeFile
     ''' starts: parts of 3 and 4 points give {0, 3} and 7 points.
     ''' </summary>
     Public Sub WritePoints(ByVal DatLst As List(Of List(Of Point3d)))
-        Dim CurLen As Integer, ChkLen As Integer, LstLen As Integer, MinMax As Extents3d
+        Dim CurLen As Integer, PntInd As Integer, LstLen As Integer, MinMax As Extents3d
 
         'Initialize Variables
         LstLen = 0 : MinMax = New Extents3d
@@ -617,24 +613,24 @@ Public Class ShapeFile
         For Each ChkInd As Integer In IndLst
             GenBinary.WriteInt32(_ShpWrt, ChkInd, 1)
         Next ChkInd
-        For ChkLen = 0 To PntLst.Count - 1
+        For PntInd = 0 To PntLst.Count - 1
             ' BinaryWriter writes little-endian doubles, as the coordinate data requires.
-            _ShpWrt.Write(PntLst(ChkLen).X)
-            _ShpWrt.Write(PntLst(ChkLen).Y)
-        Next ChkLen
+            _ShpWrt.Write(PntLst(PntInd).X)
+            _ShpWrt.Write(PntLst(PntInd).Y)
+        Next PntInd
 
         'Z Values
         If _ShpTyp = 13 Or _ShpTyp = 15 Then
             GenBinary.WriteDouble(_ShpWrt, MinMax.MinPoint.Z, 1) : GenBinary.WriteDouble(_ShpWrt, MinMax.MaxPoint.Z, 1)
-            For ChkLen = 0 To PntLst.Count - 1
-                _ShpWrt.Write(PntLst(ChkLen).Z)
-            Next ChkLen
+            For PntInd = 0 To PntLst.Count - 1
+                _ShpWrt.Write(PntLst(PntInd).Z)
+            Next PntInd
             ' Measures are written as zero.
             GenBinary.WriteDouble(_ShpWrt, 0, 1)
             GenBinary.WriteDouble(_ShpWrt, 0, 1)
-            For ChkLen = 0 To PntLst.Count - 1
+            For PntInd = 0 To PntLst.Count - 1
                 _ShpWrt.Write(0.0)
-            Next ChkLen
+            Next PntInd
         End If
 
         'Increment Extents and Reset Variables
