@@ -326,18 +326,18 @@ Public Class ShapeFile
         _ShpRed.BaseStream.Seek(_PosLst(PntInd), SeekOrigin.Begin)
 
         'Check Number of Parts
-        If _ShpTyp = 1 Then
+        If _ShpTyp = ShapeSupport.ShapeType.Point Then
             Dim ChkX As Double
             Dim ChkY As Double
 
             'Read Point
             ChkX = _ShpRed.ReadDouble() : ChkY = _ShpRed.ReadDouble()
             Return New Point3d(ChkX, ChkY, 0)
-        ElseIf _ShpTyp = 11 Then
+        ElseIf _ShpTyp = ShapeSupport.ShapeType.PointZ Then
             Dim ChkX As Double, ChkY As Double, ChkZ As Double
             ChkX = _ShpRed.ReadDouble() : ChkY = _ShpRed.ReadDouble() : ChkZ = _ShpRed.ReadDouble() : _MeaVal = _ShpRed.ReadDouble()
             Return New Point3d(ChkX, ChkY, ChkZ)
-        ElseIf _ShpTyp = 21 Then
+        ElseIf _ShpTyp = ShapeSupport.ShapeType.PointM Then
             Dim ChkX As Double, ChkY As Double
             ChkX = _ShpRed.ReadDouble() : ChkY = _ShpRed.ReadDouble() : _MeaVal = _ShpRed.ReadDouble()
             Return New Point3d(ChkX, ChkY, 0)
@@ -369,7 +369,7 @@ Public Class ShapeFile
             Next CurInd
 
             'Z and Measure Values
-            If _ShpTyp = 13 Or _ShpTyp = 15 Then
+            If _ShpTyp = ShapeSupport.ShapeType.PolyLineZ Or _ShpTyp = ShapeSupport.ShapeType.PolygonZ Then
                 ' Each 16-byte skip passes the min/max range stored before the Z and measure
                 ' arrays.
                 _ShpRed.BaseStream.Seek(16, SeekOrigin.Current)
@@ -411,9 +411,9 @@ Public Class ShapeFile
 
                     'Check for Closed Polylines
                     Select Case _ShpTyp
-                        Case 3, 13, 23
+                        Case ShapeSupport.ShapeType.PolyLine, ShapeSupport.ShapeType.PolyLineZ, ShapeSupport.ShapeType.PolyLineM
                             PntLst = SupExtPoint3d.Closed(PntLst, False, _ErrDis)
-                        Case 5, 15, 25
+                        Case ShapeSupport.ShapeType.Polygon, ShapeSupport.ShapeType.PolygonZ, ShapeSupport.ShapeType.PolygonM
                             PntLst = SupExtPoint3d.Closed(PntLst, True, _ErrDis)
                     End Select
 
@@ -546,17 +546,17 @@ Public Class ShapeFile
         GenBinary.WriteInt32(_ShpWrt, CInt(_CurInd), -1)
 
         'Write Point Record
-        If _ShpTyp = 1 Then
+        If _ShpTyp = ShapeSupport.ShapeType.Point Then
             ' A point's content is 20 bytes (type plus X and Y), which is 10 words.
             GenBinary.WriteInt32(_ShpWrt, 10, -1) : GenBinary.WriteInt32(_ShpWrt, _ShpTyp, 1)
             GenBinary.WriteDouble(_ShpWrt, PntLoc.X, 1) : GenBinary.WriteDouble(_ShpWrt, PntLoc.Y, 1)
             _ConLst.Add(10)
-        ElseIf _ShpTyp = 11 Then
+        ElseIf _ShpTyp = ShapeSupport.ShapeType.PointZ Then
             GenBinary.WriteInt32(_ShpWrt, 18, -1) : GenBinary.WriteInt32(_ShpWrt, _ShpTyp, 1)
             GenBinary.WriteDouble(_ShpWrt, PntLoc.X, 1) : GenBinary.WriteDouble(_ShpWrt, PntLoc.Y, 1)
             GenBinary.WriteDouble(_ShpWrt, PntLoc.Z, 1) : GenBinary.WriteDouble(_ShpWrt, _MeaVal, 1)
             _ConLst.Add(18)
-        ElseIf _ShpTyp = 21 Then
+        ElseIf _ShpTyp = ShapeSupport.ShapeType.PointM Then
             GenBinary.WriteInt32(_ShpWrt, 14, -1) : GenBinary.WriteInt32(_ShpWrt, _ShpTyp, 1)
             GenBinary.WriteDouble(_ShpWrt, PntLoc.X, 1) : GenBinary.WriteDouble(_ShpWrt, PntLoc.Y, 1)
             GenBinary.WriteDouble(_ShpWrt, _MeaVal, 1) : _ConLst.Add(14)
@@ -590,14 +590,14 @@ Public Class ShapeFile
         'Write Point Record
         CurLen = 0
         Select Case _ShpTyp
-            Case 3
+            Case ShapeSupport.ShapeType.PolyLine
                 ' 44 bytes are the type, box, part count and point count. Two parts and 7 points
                 ' give (44 + 8 + 112) / 2 = 82 words.
                 CurLen = (44 + IndLst.Count * 4 + PntLst.Count * 16) / 2
-            Case 13, 15
+            Case ShapeSupport.ShapeType.PolyLineZ, ShapeSupport.ShapeType.PolygonZ
                 ' Adds a 16-byte Z range, 8 bytes per Z value, and the same again for measures.
                 CurLen = (44 + IndLst.Count * 4 + PntLst.Count * 16 + 16 + PntLst.Count * 8 + 16 + PntLst.Count * 8) / 2
-            Case 5
+            Case ShapeSupport.ShapeType.Polygon
                 CurLen = (44 + IndLst.Count * 4 + PntLst.Count * 16) / 2
         End Select
         GenBinary.WriteInt32(_ShpWrt, CurLen, -1)
@@ -620,7 +620,7 @@ Public Class ShapeFile
         Next PntInd
 
         'Z Values
-        If _ShpTyp = 13 Or _ShpTyp = 15 Then
+        If _ShpTyp = ShapeSupport.ShapeType.PolyLineZ Or _ShpTyp = ShapeSupport.ShapeType.PolygonZ Then
             GenBinary.WriteDouble(_ShpWrt, MinMax.MinPoint.Z, 1) : GenBinary.WriteDouble(_ShpWrt, MinMax.MaxPoint.Z, 1)
             For PntInd = 0 To PntLst.Count - 1
                 _ShpWrt.Write(PntLst(PntInd).Z)
