@@ -285,13 +285,13 @@ Public Class CloudFile : Implements IDisposable
 #Region "  Points Functions  "
 
     ''' <summary>
-    ''' Black counts as no color: with all three channels zero the function falls through and
-    ''' returns False.
+    ''' Black counts as no color: with all three channels zero the function returns False.
     ''' </summary>
     Private Function ColorValid(ByVal ChkRec As CloudSupport.CloudPoint) As Boolean
         If ChkRec.R > 0 Or ChkRec.G > 0 Or ChkRec.B > 0 Then
             Return True
         End If
+        Return False
     End Function
 
     ''' <summary>
@@ -624,11 +624,11 @@ Public Class CloudFile : Implements IDisposable
                 _ValFil = True
             Case ".LAZ"
                 Dim ClsVal As Byte = 0
-                Dim FilZnp As New laszip.net.LASzip
-                FilZnp.open_reader(FilNam, True)
-                Dim FilPnt As UInteger = FilZnp.header.number_of_point_records
-                _MinEas = FilZnp.header.min_x : _MinNor = FilZnp.header.min_y : _MinElv = FilZnp.header.min_z
-                _MaxEas = FilZnp.header.max_x : _MaxNor = FilZnp.header.max_y : _MaxElv = FilZnp.header.max_z
+                Dim LazFil As New laszip.net.LASzip
+                LazFil.open_reader(FilNam, True)
+                Dim FilPnt As UInteger = LazFil.header.number_of_point_records
+                _MinEas = LazFil.header.min_x : _MinNor = LazFil.header.min_y : _MinElv = LazFil.header.min_z
+                _MaxEas = LazFil.header.max_x : _MaxNor = LazFil.header.max_y : _MaxElv = LazFil.header.max_z
                 If Not HdrOnl Then
                     If HeaderPass() Then
                         Dim XyzAry(2) As Double
@@ -636,10 +636,10 @@ Public Class CloudFile : Implements IDisposable
                         For PntInd As Integer = 0 To FilPnt - 1
                             ' A nonzero return from read_point ends the loop early, keeping the
                             ' points read so far.
-                            If FilZnp.read_point() <> 0 Then Exit For
-                            FilZnp.get_coordinates(XyzAry)
-                            ClsVal = CloudSupport.ClassValue(FilZnp.point.classification)
-                            RgbArr = FilZnp.point.rgb
+                            If LazFil.read_point() <> 0 Then Exit For
+                            LazFil.get_coordinates(XyzAry)
+                            ClsVal = CloudSupport.ClassValue(LazFil.point.classification)
+                            RgbArr = LazFil.point.rgb
                             If _ClsLim.Contains(ClsVal) Then
                                 Dim NewRec As New CloudSupport.CloudPoint
                                 NewRec.S = 1
@@ -654,7 +654,7 @@ Public Class CloudFile : Implements IDisposable
                 Else
                     _HdrCnt = FilPnt
                 End If
-                FilZnp.close_reader()
+                LazFil.close_reader()
                 _ValFil = True
             Case ".MPB"
                 Using PntStr As New BinaryReader(IO.File.OpenRead(FilNam), System.Text.Encoding.ASCII)
